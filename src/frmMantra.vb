@@ -535,6 +535,26 @@ Public Class frmMantra
     End Sub
 
     ''' <summary>
+    ''' Adds a name and value to the section's values after those already there.
+    ''' </summary>
+    Private Sub InsertIniSectionValues(ByVal SectionName As String, ByVal Name As String, ByVal Value As String)
+
+        Dim Index As Integer
+        Dim Index2 As Integer
+
+        For Index = 1 To UBound(arrIni)
+            If arrIni(Index).SectionName = SectionName Then
+                Index2 = UBound(arrIni(Index).arrIniValues) + 1
+                ReDim Preserve arrIni(Index).arrIniValues(Index2)
+                arrIni(Index).arrIniValues(Index2).Name = Name
+                arrIni(Index).arrIniValues(Index2).Value = Value
+                Exit Sub
+            End If
+        Next
+
+    End Sub
+
+    ''' <summary>
     ''' Re-reads and re-parses the whole file on every call. Lines are trimmed, and key lines before
     ''' the first section are ignored. A line is used only if it splits on "=" into exactly two
     ''' parts, so values containing "=" are skipped. Repeated section headers merge into the first.
@@ -606,6 +626,64 @@ Public Class frmMantra
             End If
         Next Index
     End Function
+
+    ''' <summary>
+    ''' Writes ItemName=Value into the section, read the way GetIniValue reads it: the first line
+    ''' of that key gets the new value, or the key is added under the section's first header. Every
+    ''' other line is written back as it was.
+    ''' </summary>
+    Private Sub SetIniValue(ByVal FileName As String, ByVal SectionName As String, ByVal ItemName As String, ByVal Value As String)
+
+    On Error Resume Next
+
+        Dim arrLines() As String
+        Dim arrCurrentLine() As String
+        Dim Index As Integer
+        Dim HeaderAt As Integer = 0
+        Dim ItemAt As Integer = 0
+        Dim File_No As Integer
+        Dim Line As String
+        Dim CurrentSectionName As String = ""
+
+        ReDim arrLines(0)
+        File_No = FreeFile()
+
+        Err.Clear()
+        FileOpen(File_No, FileName, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
+        If Err.Number <> 0 Then Exit Sub
+        Do Until EOF(File_No)
+            Line = LineInput(File_No)
+            ReDim Preserve arrLines(UBound(arrLines) + 1)
+            arrLines(UBound(arrLines)) = Line
+            Line = Trim(Line)
+            If Line <> "" Then
+                If Line.Substring(0, 1) = "[" Then
+                    Index = InStr(2, Line, "]", CompareMethod.Text)
+                    If Index > 0 Then
+                        CurrentSectionName = Trim(Mid(Line, 2, Index - 2))
+                        If CurrentSectionName = SectionName And HeaderAt = 0 Then HeaderAt = UBound(arrLines)
+                    End If
+                ElseIf CurrentSectionName = SectionName And ItemAt = 0 Then
+                    arrCurrentLine = Split(Line, "=")
+                    If UBound(arrCurrentLine) = 1 AndAlso arrCurrentLine(0) = ItemName Then ItemAt = UBound(arrLines)
+                End If
+            End If
+        Loop
+        FileClose(File_No)
+
+        File_No = FreeFile()
+        FileOpen(File_No, FileName, OpenMode.Output, OpenAccess.Write, OpenShare.Shared)
+        For Index = 1 To UBound(arrLines)
+            If Index = ItemAt Then
+                PrintLine(File_No, ItemName & "=" & Value)
+            Else
+                PrintLine(File_No, arrLines(Index))
+                If Index = HeaderAt And ItemAt = 0 Then PrintLine(File_No, ItemName & "=" & Value)
+            End If
+        Next
+        FileClose(File_No)
+
+    End Sub
 
     Private Sub cbVoice_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cbVoice.SelectedIndexChanged
 
