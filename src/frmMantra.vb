@@ -99,9 +99,9 @@ Public Class frmMantra
         picFrame.Visible = Trim(Img) <> ""
         picDeity.Visible = Trim(Img) <> ""
         ' IIf evaluates both branches, so both wallpaper files are read on every call.
-        PictureBox1.Image = IIf(Trim(Img) <> "", Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\Wallpaper.jpg"), Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg"))
+        PictureBox1.Image = IIf(Trim(Img) <> "", Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/Wallpaper.jpg"), Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg"))
         If Trim(Img) <> "" Then
-            picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\" & Img)
+            picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/" & Img)
         End If
         ' The short pause pumps messages so the new images are painted before playback or speech
         ' starts.
@@ -118,7 +118,7 @@ Public Class frmMantra
 
         picFrame.Visible = False
         picDeity.Visible = False
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg")
 
     End Sub
 
@@ -165,9 +165,9 @@ Public Class frmMantra
 
         picFrame.Visible = Trim(Img) <> ""
         picDeity.Visible = Trim(Img) <> ""
-        PictureBox1.Image = IIf(Trim(Img) <> "", Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\Wallpaper.jpg"), Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg"))
+        PictureBox1.Image = IIf(Trim(Img) <> "", Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/Wallpaper.jpg"), Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg"))
         If Trim(Img) <> "" Then
-            picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\" & Img)
+            picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/" & Img)
         End If
         Pause(50)
 
@@ -200,7 +200,7 @@ Public Class frmMantra
         FileClose(FileHandle)
         picFrame.Visible = False
         picDeity.Visible = False
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg")
 
     End Sub
 
@@ -271,7 +271,7 @@ Public Class frmMantra
         Dim FNIni As String
         picFrame.Visible = True
         picDeity.Visible = True
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\Wallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/Wallpaper.jpg")
         Pause(50)
 
         ' A per-voice mantra file takes precedence over Mantra.txt.
@@ -290,7 +290,7 @@ Public Class frmMantra
                 ToggleColour(Panel1, ChkBox(IX).Tag, Color.Orange)
                 lblCount.Text = "0"
                 Value = GetIniValue(FNIni, ChkBox(IX).Text, "Image")
-                picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\" & Value)
+                picDeity.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/" & Value)
                 Value = GetIniValue(FNIni, ChkBox(IX).Text, "Text")
                 lblMantra.Text = Value
                 Value = GetIniValue(FNIni, ChkBox(IX).Text, "Speak")
@@ -331,7 +331,7 @@ Public Class frmMantra
 
         picFrame.Visible = False
         picDeity.Visible = False
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg")
 
         lblMantra.Text = ""
 
@@ -463,7 +463,7 @@ Public Class frmMantra
 
         picFrame.Visible = False
         picDeity.Visible = False
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg")
         lblMantra.Text = ""
         btnChant.Enabled = True
         btnStop.Enabled = False
@@ -1015,7 +1015,7 @@ Public Class frmMantra
 
         picFrame.Visible = False
         picDeity.Visible = False
-        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "\IdleWallpaper.jpg")
+        PictureBox1.Image = Image.FromFile(Path.GetDirectoryName(Application.ExecutablePath) & "/IdleWallpaper.jpg")
 
     End Sub
 
