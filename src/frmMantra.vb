@@ -925,7 +925,8 @@ Public Class frmMantra
 
     ''' <summary>
     ''' Closing can happen while ProcessFile is still on the stack inside DoEvents. Forcing both
-    ''' flags lets those loops unwind before the stop handler resets the UI.
+    ''' flags lets those loops unwind before the stop handler resets the UI. Mono's Application.Exit
+    ''' raises FormClosing again without guarding against re-entry, hence the CloseReason test.
     ''' </summary>
     Private Sub frmMantra_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         StopSpeaking = True
@@ -935,7 +936,7 @@ Public Class frmMantra
         MediaPlaying = False
         Voice = Nothing
         Player = Nothing
-        Application.Exit()
+        If e.CloseReason <> CloseReason.ApplicationExitCall Then Application.Exit()
     End Sub
 
     Private Sub frmMantra_Load(sender As Object, e As EventArgs) Handles MyBase.Load
@@ -992,8 +993,10 @@ Public Class frmMantra
                                 ' The saved position is restored only if the window's right and
                                 ' bottom edges stay inside the primary working area. For example,
                                 ' with a working area starting at 0 and 1920 wide and a form 1200
-                                ' wide, Left must be at most 720.
+                                ' wide, Left must be at most 720. Mono centres a CenterScreen form
+                                ' after Load, so the start position is made Manual first.
                                 If ((Val(StringArray(0)) + Width) <= (Screen.PrimaryScreen.WorkingArea.Left + Screen.PrimaryScreen.WorkingArea.Width)) And ((Val(StringArray(1)) + Height) <= (Screen.PrimaryScreen.WorkingArea.Top + Screen.PrimaryScreen.WorkingArea.Height)) Then
+                                    StartPosition = FormStartPosition.Manual
                                     Left = Val(StringArray(0))
                                     Top = Val(StringArray(1))
                                 End If
