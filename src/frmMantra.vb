@@ -918,8 +918,8 @@ Public Class frmMantra
 
         'Set speech volume (0-10)
         Voice.Volume = utbVolume.Value * 10
-        ' While media plays, a slider change applies value / 10 instead: slider 9 gives 0.9.
-        If MediaPlaying Then Player.Volume = utbVolume.Value / 10
+        ' While media plays, a slider change applies the same two-thirds scale as PlayMedia.
+        If MediaPlaying Then Player.Volume = utbVolume.Value * 2 / 3 / 10
 
     End Sub
 

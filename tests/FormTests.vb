@@ -159,7 +159,7 @@ Public Class FormTests
                                                PlayingVolume = M(f, "Player").Volume
                                                M(f, "btnStop").PerformClick()
                                            End Sub)
-        Assert.Equal(0.3, PlayingVolume, 3)
+        Assert.Equal(0.2, PlayingVolume, 3)
         Assert.Equal({"Play [volume 0.4] " & Path.Combine(Folder, "Bell.wav")}, Lines())
         Assert.InRange(Seconds, 0, 1)
     End Sub
