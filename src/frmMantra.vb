@@ -31,7 +31,7 @@ Public Class frmMantra
     Dim WithEvents Player As New System.Windows.Media.MediaPlayer
 
     ''' <summary>
-    ''' Set by PlayMedia and cleared by MediaEnded or Stop; PlayMedia waits on it.
+    ''' Set by PlayMedia and cleared by MediaEnded, MediaFailed or Stop; PlayMedia waits on it.
     ''' </summary>
     Dim MediaPlaying As Boolean = False
 
@@ -89,7 +89,8 @@ Public Class frmMantra
 
     ''' <summary>
     ''' MediaPlaying is set before Open. Play is issued from MediaOpened because Open completes
-    ''' asynchronously, and MediaEnded clears the flag, which ends the wait loop below.
+    ''' asynchronously, and MediaEnded or MediaFailed clears the flag, which ends the wait loop
+    ''' below.
     ''' </summary>
     Private Sub PlayMedia(ByVal FN As String, ByVal Img As String)
 
@@ -162,6 +163,7 @@ Public Class frmMantra
     On Error Resume Next
         Dim FileHandle As Integer
         Dim FileLine As String
+        Dim Opened As Boolean
 
         picFrame.Visible = Trim(Img) <> ""
         picDeity.Visible = Trim(Img) <> ""
@@ -173,10 +175,13 @@ Public Class frmMantra
 
         FileHandle = FreeFile()
 
+        Err.Clear()
         FileOpen(FileHandle, FileName, OpenMode.Input, OpenAccess.Read, OpenShare.Shared)
+        ' EOF fails on a file that did not open, and Resume Next would then run the loop forever.
+        Opened = Err.Number = 0
         lblMantra.Font = New Font(lblMantra.Font.FontFamily, 18, FontStyle.Regular)
         lblMantra.Visible = True
-        Do While Not EOF(FileHandle) And Not StopSpeaking
+        Do While Opened AndAlso Not EOF(FileHandle) And Not StopSpeaking
             FileLine = LineInput(FileHandle)
             If Trim(FileLine) <> "" Then
                 'Display contents without tags (tags used for custom pause duration)
@@ -473,9 +478,10 @@ Public Class frmMantra
     End Sub
 
     ''' <summary>
-    ''' Clearing the flag releases the wait loop in PlayMedia.
+    ''' Clearing the flag releases the wait loop in PlayMedia. A file the player cannot open raises
+    ''' MediaFailed instead of MediaEnded, so it releases the loop too.
     ''' </summary>
-    Private Sub Player_MediaEnded(ByVal sender As Object, ByVal e As System.EventArgs) Handles Player.MediaEnded
+    Private Sub Player_MediaEnded(ByVal sender As Object, ByVal e As System.EventArgs) Handles Player.MediaEnded, Player.MediaFailed
     On Error Resume Next
 
         Player.Close()

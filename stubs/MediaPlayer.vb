@@ -1,7 +1,8 @@
 ' Stand-in for WPF's System.Windows.Media.MediaPlayer (PresentationCore), which does not run
 ' under Mono. It holds only what frmMantra calls. Playing prints one line to standard output and
-' lasts as long as the file does (read from the WAV header by NAudio); the events are raised on
-' the thread that opened the file, from a WinForms timer.
+' lasts as long as the file does (read from the WAV header by NAudio); a file that NAudio cannot
+' read raises MediaFailed. The events are raised on the thread that opened the file, from a
+' WinForms timer.
 
 Namespace System.Windows.Media
 
@@ -15,21 +16,16 @@ Namespace System.Windows.Media
 
         Public Event MediaOpened As EventHandler
         Public Event MediaEnded As EventHandler
+        Public Event MediaFailed As EventHandler
 
         Public Sub Open(ByVal Source As Uri)
             Me.Source = Source
             Playing = False
-            Clock.Enabled = False
-            If File.Exists(Source.LocalPath) Then
-                Clock.Interval = 1
-                Clock.Enabled = True
-            End If
+            Clock.Interval = 1
+            Clock.Enabled = True
         End Sub
 
         Public Sub Play()
-            Using Reader As New NAudio.Wave.WaveFileReader(Source.LocalPath)
-                Clock.Interval = Math.Max(1, CInt(Reader.TotalTime.TotalMilliseconds))
-            End Using
             Console.WriteLine("Play [volume {0}] {1}", Volume, Source.LocalPath)
             Playing = True
             Clock.Enabled = True
@@ -47,9 +43,17 @@ Namespace System.Windows.Media
             Clock.Enabled = False
             If Playing Then
                 RaiseEvent MediaEnded(Me, EventArgs.Empty)
-            Else
-                RaiseEvent MediaOpened(Me, EventArgs.Empty)
+                Return
             End If
+            Try
+                Using Reader As New NAudio.Wave.WaveFileReader(Source.LocalPath)
+                    Clock.Interval = Math.Max(1, CInt(Reader.TotalTime.TotalMilliseconds))
+                End Using
+            Catch Failure As Exception
+                RaiseEvent MediaFailed(Me, EventArgs.Empty)
+                Return
+            End Try
+            RaiseEvent MediaOpened(Me, EventArgs.Empty)
         End Sub
 
     End Class

@@ -133,6 +133,12 @@ Public Class FormTests
         Assert.Contains("Om Bhur Bhuvah Svah|1|Orange|80", Seen)
         Assert.Equal(Saved("Mantra.txt").Replace("[Gayatri]", "[Gayatri]" & vbCrLf & "Checked=1").Replace("[Ganesha]", "[Ganesha]" & vbCrLf & "Checked=0"), File.ReadAllText(Path.Combine(Folder, "Mantra.txt")))
         Assert.Equal({"Ganesha False", "Gayatri True"}, Ticks(M(Start(), "Panel1")))
+
+        ' Annex files that cannot be opened are passed over, and the run ends by itself.
+        File.WriteAllText(Path.Combine(Folder, "Annex.txt"), Saved("Annex.txt").Replace("File=", "File=Missing"))
+        f = Start()
+        Tick(M(f, "Panel1"))
+        Assert.InRange(Chant(f, 6000, False, Sub() M(f, "btnStop").PerformClick()), 0, 5)
     End Sub
 
     <Fact>
