@@ -49,7 +49,7 @@ Namespace System.Windows.Media
                 Using Reader As New NAudio.Wave.WaveFileReader(Source.LocalPath)
                     Clock.Interval = Math.Max(1, CInt(Reader.TotalTime.TotalMilliseconds))
                 End Using
-            Catch Failure As Exception
+            Catch
                 RaiseEvent MediaFailed(Me, EventArgs.Empty)
                 Return
             End Try
