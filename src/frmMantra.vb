@@ -576,7 +576,7 @@ Public Class frmMantra
         Dim arrCurrentLine() As String
         Dim Index As Integer
         Dim Index2 As Long
-        Dim Value As Integer
+        Dim CloseBracketAt As Integer
         Dim File_No As Long
         Dim Line As String
         Dim CurrentSectionName As String = ""
@@ -594,12 +594,12 @@ Public Class frmMantra
                 If Line <> "" Then
                     'Section header found
                     If Line.Substring(0, 1) = "[" Then
-                        ' Value is the position of "]". For "[Gayatri]" Value is 9, and Mid(Line,
-                        ' 2, 7) gives "Gayatri".
-                        Value = InStr(2, Line, "]", CompareMethod.Text)
+                        ' CloseBracketAt is the position of "]". For "[Gayatri]" it is 9, and
+                        ' Mid(Line, 2, 7) gives "Gayatri".
+                        CloseBracketAt = InStr(2, Line, "]", CompareMethod.Text)
                         'Check if square bracket open and close brackets exist
-                        If Value > 0 Then
-                            CurrentSectionName = Trim(Mid(Line, 2, Value - 2))
+                        If CloseBracketAt > 0 Then
+                            CurrentSectionName = Trim(Mid(Line, 2, CloseBracketAt - 2))
                             InsertIniSectionName(CurrentSectionName)
                         End If
                     Else
@@ -645,6 +645,7 @@ Public Class frmMantra
         Dim arrLines() As String
         Dim arrCurrentLine() As String
         Dim Index As Integer
+        Dim CloseBracketAt As Integer
         Dim HeaderAt As Integer = 0
         Dim ItemAt As Integer = 0
         Dim File_No As Integer
@@ -664,9 +665,9 @@ Public Class frmMantra
             Line = Trim(Line)
             If Line <> "" Then
                 If Line.Substring(0, 1) = "[" Then
-                    Index = InStr(2, Line, "]", CompareMethod.Text)
-                    If Index > 0 Then
-                        CurrentSectionName = Trim(Mid(Line, 2, Index - 2))
+                    CloseBracketAt = InStr(2, Line, "]", CompareMethod.Text)
+                    If CloseBracketAt > 0 Then
+                        CurrentSectionName = Trim(Mid(Line, 2, CloseBracketAt - 2))
                         If CurrentSectionName = SectionName And HeaderAt = 0 Then HeaderAt = UBound(arrLines)
                     End If
                 ElseIf CurrentSectionName = SectionName And ItemAt = 0 Then
