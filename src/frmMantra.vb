@@ -383,7 +383,7 @@ Public Class frmMantra
         'Write values to Voice.txt
         Dim FileHandle As Integer
         Dim ChkBoxTemp As MyCheckBox
-        Dim FN As FileInfo
+        Dim FI As FileInfo
         Dim FNIni As String
         Dim IX As Integer
 
@@ -398,8 +398,8 @@ Public Class frmMantra
         PrintLine(FileHandle, "Position=" & Trim(Str(Left)) & "," & Trim(Str(Top)))
         FileClose(FileHandle)
 
-        FN = New FileInfo(Path.GetDirectoryName(Application.ExecutablePath) & "\Mantra_" & cbVoice.Text & ".txt")
-        If FN.Exists Then
+        FI = New FileInfo(Path.GetDirectoryName(Application.ExecutablePath) & "\Mantra_" & cbVoice.Text & ".txt")
+        If FI.Exists Then
             FNIni = Path.GetDirectoryName(Application.ExecutablePath) & "\Mantra_" & cbVoice.Text & ".txt"
         Else
             FNIni = Path.GetDirectoryName(Application.ExecutablePath) & "\Mantra.txt"
