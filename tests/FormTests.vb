@@ -1,6 +1,3 @@
-Imports System.Linq
-Imports SpeechLib
-
 ''' <summary>
 ''' Runs frmMantra as the program does, on the data files beside the executable (the test runner's
 ''' folder), reading what the speech and media stand-ins print.
